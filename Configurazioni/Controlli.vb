@@ -100,7 +100,7 @@ Public Class MyBubbleBar
         Dock = DockStyle.Top
         Height = 44
         ToolTip.Width = 250
-        ToolTip.TextAlign = ContentAlignment.MiddleRight
+        ToolTip.TextAlign = ContentAlignment.MiddleLeft
         MenuBarTab.Dock = DockStyle.Fill
         Controls.Add(ToolTip)
         Controls.Add(MenuBarTab)

@@ -49,6 +49,11 @@ Public Class FunzioniExcel
     Public Sub ShowWorkbook(ByVal Workbook As SpreadsheetGear.IWorkbook, ByVal ConfigurazioniSoftware As Configurazioni.ConfigurazioniSoftware)
         Dim NomeFile As String = Path.Combine(Path.GetTempPath(), ConfigurazioniSoftware.DescrizioniInLingua(89) & " " & DateTime.Now.ToString("yyyyMMdd HHmmss fff") & ".xlsx")
         Workbook.SaveAs(NomeFile, SpreadsheetGear.FileFormat.OpenXMLWorkbook)
-        Process.Start(NomeFile)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            ' Mono's shell start of a document fails on Linux, so the desktop's opener is called.
+            Process.Start("xdg-open", """" & NomeFile & """")
+        Else
+            Process.Start(NomeFile)
+        End If
     End Sub
 End Class

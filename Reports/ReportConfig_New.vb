@@ -47,7 +47,8 @@ Public Class ReportConfig_New
         Text = Titolo
         Documento.DocumentName = ReportName
         If TipoDiStampa = valTipoDiStampa.Video Then
-            WindowState = FormWindowState.Maximized
+            StartPosition = FormStartPosition.Manual
+            Bounds = Screen.PrimaryScreen.WorkingArea
             Controls.Add(New PrintPreviewControl With {.Dock = DockStyle.Fill, .Document = Documento, .Zoom = 1})
         End If
     End Sub
@@ -70,6 +71,8 @@ Public Class ReportConfig_New
     ''' heading and one row.
     ''' </summary>
     Private Sub Documento_PrintPage(ByVal sender As Object, ByVal e As PrintPageEventArgs) Handles Documento.PrintPage
+        ' Mono draws on a printer page in points rather than hundredths of an inch: scaled back.
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Not Documento.PrintController.IsPreview Then e.Graphics.ScaleTransform(0.72F, 0.72F)
         Dim Area As Rectangle = e.MarginBounds
         Dim Confronto As Boolean = AnnoConfronta > 0
         Dim ColonnaImporto As Single = Area.Left + Area.Width * If(Confronto, 0.8F, 1.0F)
