@@ -41,13 +41,14 @@ Public Class FinestraTests
         Assert.True(Campo(Of CheckBox)(Finestra, "chkSpesePagate").Checked)
         Assert.Equal(5, Campo(Of MyBubbleBar)(Finestra, "tlbStandard").MenuBarTab.Buttons.Count)
 
-        ' Every control stands clear of the others in its panel, and each panel of the others,
-        ' but for the annual and monthly panels, which share one place.
+        ' Every panel stands under the toolbar and clear of the others, but for the annual and
+        ' monthly panels, which share one place; every control stands clear of the others in its panel.
         Dim Pannelli As List(Of MyPanel) = Finestra.Controls.OfType(Of MyPanel).ToList()
+        Dim Condivisi() As MyPanel = {Campo(Of MyPanel)(Finestra, "panelAnnuale"), Campo(Of MyPanel)(Finestra, "panelMensile")}
         For Each Pannello As MyPanel In Pannelli
-            For Each Altro As MyPanel In Pannelli
-                Dim Coppia As String = Pannello.Controls(0).Text & " / " & Altro.Controls(0).Text
-                If Altro IsNot Pannello AndAlso Pannello.PosizioneRiga * Altro.PosizioneRiga <> 1 OrElse Pannello.Left + Altro.Left = 0 Then Assert.False(Pannello.Bounds.IntersectsWith(Altro.Bounds) AndAlso Altro IsNot Pannello, Coppia)
+            Assert.True(Pannello.Top >= Campo(Of MyBubbleBar)(Finestra, "tlbStandard").Bottom)
+            For Each Altro As MyPanel In Pannelli.Where(Function(p) p IsNot Pannello AndAlso Not (Condivisi.Contains(p) AndAlso Condivisi.Contains(Pannello)))
+                Assert.False(Pannello.Bounds.IntersectsWith(Altro.Bounds), Pannello.Controls(0).Text & " / " & Altro.Controls(0).Text)
             Next
             For Each Oggetto As Control In Pannello.Controls
                 For Each Altro As Control In Pannello.Controls
