@@ -44,6 +44,10 @@ Namespace Charts
     Public NotInheritable Class IChart
         Private ReadOnly Grafico As ExcelChart
         Private ReadOnly Foglio As ExcelWorksheet
+        ''' <summary>
+        ''' Series colours in turn, so that every reader draws the bars, not only those with automatic colours.
+        ''' </summary>
+        Private Shared ReadOnly ColoriSerie() As System.Drawing.Color = {System.Drawing.Color.SteelBlue, System.Drawing.Color.DarkOrange, System.Drawing.Color.Gray, System.Drawing.Color.Goldenrod}
 
         Friend Sub New(ByVal Grafico As ExcelChart, ByVal Foglio As ExcelWorksheet)
             Me.Grafico = Grafico
@@ -59,6 +63,7 @@ Namespace Charts
             For Colonna As Integer = Sorgente.Colonna1 + 1 To Sorgente.Colonna2
                 Dim Serie As ExcelChartSerie = Grafico.Series.Add(ExcelCellBase.GetAddress(Sorgente.Riga1 + 1, Colonna, Sorgente.Riga2, Colonna), Etichette)
                 Serie.HeaderAddress = New ExcelAddress(ExcelCellBase.GetFullAddress(Foglio.Name, ExcelCellBase.GetAddress(Sorgente.Riga1, Colonna)))
+                Serie.Fill.Color = ColoriSerie((Colonna - Sorgente.Colonna1 - 1) Mod ColoriSerie.Length)
             Next
         End Sub
 
