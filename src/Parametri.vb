@@ -775,6 +775,7 @@ Public Class Parametri
 
         lblStampaCategorieAndVoceSingola.Visible = False
         chkStampaCategorieAndVoceSingola.Visible = False
+        chkStampaCategorieAndVoceSingola.Checked = False
 
     End Sub
 

@@ -110,6 +110,8 @@ Public Class clsExcel
     Private nColonna As Integer
     Private nColonnaEntrate As Integer
     Private nColonnaSpese As Integer
+    Private nColonnaEntrate_Confronta As Integer
+    Private nColonnaSpese_Confronta As Integer
     Private nRigaDati As Integer
     Private nColonnaDati As Integer
 #End Region
@@ -262,16 +264,21 @@ Public Class clsExcel
 
                     ' With categories and details, one free column is kept before each amount
                     ' column for the category subtotal amounts. That gives income at +2 and
-                    ' expenses at +4 from the label column, or +1 and +2 otherwise.
+                    ' expenses at +4 from the label column, and the comparison income and expenses
+                    ' at +6 and +8; otherwise +1, +2, +3 and +4.
                     If StampaCategorieeDettagli Then
                         nColonnaEntrate = nColonna + 2
+                        nColonnaEntrate_Confronta = nColonna + 6
                     Else
                         nColonnaEntrate = nColonna + 1
+                        nColonnaEntrate_Confronta = nColonna + 3
                     End If
                     If StampaCategorieeDettagli Then
                         nColonnaSpese = nColonna + 4
+                        nColonnaSpese_Confronta = nColonna + 8
                     Else
                         nColonnaSpese = nColonna + 2
+                        nColonnaSpese_Confronta = nColonna + 4
                     End If
 
                     Dim CurrPeriodoEntrate As String
@@ -308,27 +315,26 @@ Public Class clsExcel
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.Grassetto)
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.Centrato)
 
-                    ' Comparison columns sit two to the right of the income and expense columns,
-                    ' and the percentage change is one further right of the comparison expenses.
+                    ' The percentage change is one column right of the comparison expenses.
                     If bDifferenza Then
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate + 2), Excel.ExcelEnum.tFormat.Corsivo)
-                        CurrObj.Cells(nRiga, nColonnaEntrate + 2).Value = ConfigurazioniSoftware.DescrizioniInLingua(723) & CurrPeriodoSpese 'Entrate
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate + 2), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate + 2), Excel.ExcelEnum.tFormat.Grassetto)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate + 2), Excel.ExcelEnum.tFormat.Centrato)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate_Confronta), Excel.ExcelEnum.tFormat.Corsivo)
+                        CurrObj.Cells(nRiga, nColonnaEntrate_Confronta).Value = ConfigurazioniSoftware.DescrizioniInLingua(723) & CurrPeriodoSpese 'Entrate
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate_Confronta), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate_Confronta), Excel.ExcelEnum.tFormat.Grassetto)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate_Confronta), Excel.ExcelEnum.tFormat.Centrato)
 
                         'Spese
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 2), Excel.ExcelEnum.tFormat.Corsivo)
-                        CurrObj.Cells(nRiga, nColonnaSpese + 2).Value = ConfigurazioniSoftware.DescrizioniInLingua(722) & CurrPeriodoSpese 'Spese
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 2), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 2), Excel.ExcelEnum.tFormat.Grassetto)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 2), Excel.ExcelEnum.tFormat.Centrato)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta), Excel.ExcelEnum.tFormat.Corsivo)
+                        CurrObj.Cells(nRiga, nColonnaSpese_Confronta).Value = ConfigurazioniSoftware.DescrizioniInLingua(722) & CurrPeriodoSpese 'Spese
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta), Excel.ExcelEnum.tFormat.Grassetto)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta), Excel.ExcelEnum.tFormat.Centrato)
 
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 3), Excel.ExcelEnum.tFormat.Corsivo)
-                        CurrObj.Cells(nRiga, nColonnaSpese + 3).Value = ConfigurazioniSoftware.DescrizioniInLingua(717) 'Var %
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 3), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 3), Excel.ExcelEnum.tFormat.Grassetto)
-                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese + 3), Excel.ExcelEnum.tFormat.Centrato)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta + 1), Excel.ExcelEnum.tFormat.Corsivo)
+                        CurrObj.Cells(nRiga, nColonnaSpese_Confronta + 1).Value = ConfigurazioniSoftware.DescrizioniInLingua(717) 'Var %
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta + 1), Excel.ExcelEnum.tFormat.FormatoTitoloRpt)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta + 1), Excel.ExcelEnum.tFormat.Grassetto)
+                        ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese_Confronta + 1), Excel.ExcelEnum.tFormat.Centrato)
                     End If
 
                     nRiga += 1
@@ -407,20 +413,20 @@ Public Class clsExcel
 
                 If bDifferenza Then
                     If dr("IDTipo").ToString = "E" Then
-                        If CurrValoreDettaglio = "##@@##@@" Then
-                            nColonna = nColonnaEntrate + 1
+                        If (StampaCategorieeDettagli AndAlso (CurrValoreDettaglio.Length = 0 OrElse CurrValoreDettaglio = "##@@##@@")) OrElse CurrValoreDettaglio = "##@@##@@" Then
+                            nColonna = nColonnaEntrate_Confronta - 1
                         Else
-                            nColonna = nColonnaEntrate + 2
+                            nColonna = nColonnaEntrate_Confronta
                             ValoreEntratePeriodo_Confronta += Importo_Confronta 'Entrate
 
                         End If
                         CurrObj.Cells(nRiga, nColonna).Font.Color = Drawing.Color.FromArgb(CType(ConfigurazioniSoftware.CurrentOptions.EntrateColoreTesto, Integer))
                         CurrObj.Cells(nRiga, nColonna).Interior.Color = Drawing.Color.FromArgb(CType(ConfigurazioniSoftware.CurrentOptions.EntrateColoreSfondo, Integer))
                     Else
-                        If CurrValoreDettaglio = "##@@##@@" Then
-                            nColonna = nColonnaSpese + 1
+                        If (StampaCategorieeDettagli AndAlso (CurrValoreDettaglio.Length = 0 OrElse CurrValoreDettaglio = "##@@##@@")) OrElse CurrValoreDettaglio = "##@@##@@" Then
+                            nColonna = nColonnaSpese_Confronta - 1
                         Else
-                            nColonna = nColonnaSpese + 2
+                            nColonna = nColonnaSpese_Confronta
                             ValoreSpesePeriodo_Confronta += Importo_Confronta 'Spese
                         End If
                         CurrObj.Cells(nRiga, nColonna).Font.Color = Drawing.Color.FromArgb(CType(ConfigurazioniSoftware.CurrentOptions.SpeseColoreTesto, Integer))
@@ -458,7 +464,7 @@ Public Class clsExcel
                             End If
                         End If
 
-                        nColonna = nColonnaSpese + 3
+                        nColonna = nColonnaSpese_Confronta + 1
                         CurrObj.Cells(nRiga, nColonna).NumberFormat = FormatoPercentuale
                         CurrObj.Cells(nRiga, nColonna).Value() = Variazione
                         ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.FormatoNumerico)
@@ -469,7 +475,7 @@ Public Class clsExcel
             Next
 
             'Intestazione e Totali
-            Dim MyRange As SpreadsheetGear.IRange = CurrObj.Range(ExcelFunctions.StringaColonna(nColonnaDati) & (nRigaDati - 2).ToString & ":" & ExcelFunctions.StringaColonna(nColonna) & (nRigaDati - 2).ToString)
+            Dim MyRange As SpreadsheetGear.IRange = CurrObj.Range(ExcelFunctions.StringaColonna(nColonnaDati) & (nRigaDati - 1).ToString & ":" & ExcelFunctions.StringaColonna(nColonna) & (nRigaDati - 1).ToString)
             MyRange.Merge()
 
 
@@ -486,8 +492,7 @@ Public Class clsExcel
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Sottolineato)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.DestraOrizzontale)
-            ' nColonna is stepped in parallel with the fixed income and expense columns, so the
-            ' comparison totals land at nColonnaDati + 3 and + 4.
+            ' The comparison totals go under the comparison income and expense columns.
             nColonna += 1
             CurrObj.Cells(nRiga, nColonnaEntrate).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
             CurrObj.Cells(nRiga, nColonnaEntrate).Value = ValoreEntratePeriodo
@@ -507,7 +512,7 @@ Public Class clsExcel
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.Bordo)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.DestraOrizzontale)
             If bDifferenza Then
-                nColonna += 1
+                nColonna = nColonnaEntrate_Confronta
                 CurrObj.Cells(nRiga, nColonna).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
                 CurrObj.Cells(nRiga, nColonna).Value = ValoreEntratePeriodo_Confronta
                 ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.FormatoNumerico)
@@ -516,7 +521,7 @@ Public Class clsExcel
                 ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
                 ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Bordo)
                 ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.DestraOrizzontale)
-                nColonna += 1
+                nColonna = nColonnaSpese_Confronta
                 CurrObj.Cells(nRiga, nColonna).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
                 CurrObj.Cells(nRiga, nColonna).Value = ValoreSpesePeriodo_Confronta
                 ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.FormatoNumerico)
@@ -557,9 +562,9 @@ Public Class clsExcel
             End If
 
             If bDifferenza Then
-                ' The comparison result sits one column right of the current result's column.
+                ' The comparison result sits under the comparison income or expense column.
                 If ValoreEntratePeriodo_Confronta > ValoreSpesePeriodo_Confronta Then
-                    nColonna = nColonnaEntrate + 1
+                    nColonna = nColonnaEntrate_Confronta
                     CurrObj.Cells(nRiga, nColonna).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.FormatoNumerico)
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
@@ -569,7 +574,7 @@ Public Class clsExcel
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Bordo)
                     nColonna += 1
                 Else
-                    nColonna = nColonnaSpese + 1
+                    nColonna = nColonnaSpese_Confronta
                     CurrObj.Cells(nRiga, nColonna).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.FormatoNumerico)
                     ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
@@ -582,10 +587,9 @@ Public Class clsExcel
 
             If StampaGrafici Then
                 Dim nRiga_temp As Integer = nRiga
-                ' The result row is nRiga. Without a comparison, A1 row nRiga is the blank row
-                ' after the totals, so the last chart covers the totals too. With a comparison,
-                ' nRiga - 2 ends the range on the last data row.
-                If bDifferenza Then nRiga_temp -= 2
+                ' The result row is nRiga, so A1 row nRiga - 2 ends the range on the last data
+                ' row, before the totals.
+                nRiga_temp -= 2
                 ChartSourceData = ExcelFunctions.StringaColonna(nColonnaDati) & nRigaDati.ToString & ":" & ExcelFunctions.StringaColonna(nColonnaSpese) & nRiga_temp.ToString
 
                 GeneraGrafico(ChartSourceData)

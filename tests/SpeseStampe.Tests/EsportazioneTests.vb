@@ -42,7 +42,7 @@ Public Class EsportazioneTests
                       "Luce||-80.5||0|1",
                       "Gas||0||-30|-1",
                       "Totale periodo|1800|-580.5|1700|-480", "",
-                      "Risultato|1219.5|1220"}, Righe(Foglio))
+                      "Risultato|1219.5||1220"}, Righe(Foglio))
         Assert.True(Foglio.Cells("A1").Style.Font.Bold)
         Assert.Equal("#,##0.00", Foglio.Cells("C6").Style.Numberformat.Format)
         Assert.Equal("0.00%", Foglio.Cells("F6").Style.Numberformat.Format)
@@ -72,6 +72,28 @@ Public Class EsportazioneTests
     End Sub
 
     <Fact>
+    Public Sub Excel_CategorieEVociSingole_ConfrontoNelleSueColonne()
+        NuoviDati()
+        ScriviMese("Spesa", 2025, 4, "Casa;Affitto;500")
+        ScriviMese("Entrata", 2025, 4, "Lavoro;Stipendio;1800")
+        ScriviMese("Spesa", 2024, 4, "Casa;Affitto;450")
+        ScriviMese("Entrata", 2024, 4, "Lavoro;Stipendio;1700")
+        Dim Finestra As Parametri = ApriFinestra()
+        Campo(Of CheckBox)(Finestra, "chkStampaCategorie").Checked = True
+        Campo(Of CheckBox)(Finestra, "chkStampaCategorieAndVoceSingola").Checked = True
+        Campo(Of CheckBox)(Finestra, "panelAnnuale_chkConfronta").Checked = True
+        Campo(Of ComboBox)(Finestra, "panelAnnuale_cmbAnno_Confronta").Text = "2024"
+        Dim Foglio As ExcelWorksheet = Esporta(Finestra)
+        Finestra.Close()
+
+        Assert.Equal({"Categorie|Dettagli||Entrate 2025||Spese 2025||Entrate 2024||Spese 2024|Var. %",
+                      "Lavoro||1800||||1700||||0.0588235294117647", "|Stipendio||1800||||1700|||0.0588235294117647",
+                      "Casa||||-500||||-450||0.111111111111111", "|Affitto||||-500||||-450|0.111111111111111",
+                      "Totale periodo|||1800||-500||1700||-450", "",
+                      "Risultato|||1300||||1250"}, Righe(Foglio).Skip(3))
+    End Sub
+
+    <Fact>
     Public Sub Excel_SingoliMesi_UnGraficoPerBlocco()
         NuoviDati()
         ScriviMese("Spesa", 2025, 4, "Casa;Affitto;500")
@@ -82,7 +104,7 @@ Public Class EsportazioneTests
         Finestra.Close()
 
         Assert.Equal({"Intero anno", "Aprile", "Maggio"}, Righe(Foglio).Where(Function(r) r = "Intero anno" OrElse r = "Aprile" OrElse r = "Maggio"))
-        Assert.Equal({"'1'!B5:B6", "'1'!B12", "'1'!B18:B20"}, Foglio.Drawings.Cast(Of ExcelChart).Select(Function(g) g.Series(0).Series))
+        Assert.Equal({"'1'!B5:B6", "'1'!B12", "'1'!B18"}, Foglio.Drawings.Cast(Of ExcelChart).Select(Function(g) g.Series(0).Series))
     End Sub
 
 End Class

@@ -92,6 +92,11 @@ Public Class FinestraTests
         VoceSingola.Checked = True
         Campo(Of CheckBox)(Finestra, "chkStampaCategorie").Checked = False
         Assert.False(VoceSingola.Visible OrElse VoceSingola.Checked)
+        Campo(Of CheckBox)(Finestra, "chkStampaCategorie").Checked = True
+        VoceSingola.Checked = True
+        Campo(Of RadioButton)(Finestra, "optTipoMensile").Checked = True
+        Assert.False(VoceSingola.Checked)
+        Assert.True(Campo(Of Panel)(Finestra, "panelStampaGrafici").Visible)
 
         Premi(Finestra, "tlbBtnHome")
         Assert.True(Finestra.IsDisposed)
