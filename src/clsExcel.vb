@@ -492,8 +492,6 @@ Public Class clsExcel
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Sottolineato)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.DestraOrizzontale)
-            ' The comparison totals go under the comparison income and expense columns.
-            nColonna += 1
             CurrObj.Cells(nRiga, nColonnaEntrate).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
             CurrObj.Cells(nRiga, nColonnaEntrate).Value = ValoreEntratePeriodo
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate), Excel.ExcelEnum.tFormat.FormatoNumerico)
@@ -502,7 +500,6 @@ Public Class clsExcel
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate), Excel.ExcelEnum.tFormat.Grassetto)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate), Excel.ExcelEnum.tFormat.Bordo)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaEntrate), Excel.ExcelEnum.tFormat.DestraOrizzontale)
-            nColonna += 1
             CurrObj.Cells(nRiga, nColonnaSpese).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
             CurrObj.Cells(nRiga, nColonnaSpese).Value = ValoreSpesePeriodo
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.FormatoNumerico)
@@ -511,6 +508,7 @@ Public Class clsExcel
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.Grassetto)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.Bordo)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonnaSpese), Excel.ExcelEnum.tFormat.DestraOrizzontale)
+            ' The comparison totals go under the comparison income and expense columns.
             If bDifferenza Then
                 nColonna = nColonnaEntrate_Confronta
                 CurrObj.Cells(nRiga, nColonna).NumberFormat = ConfigurazioniSoftware.GetFormatoNumeri()
