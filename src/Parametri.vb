@@ -108,7 +108,7 @@ Public Class Parametri
         Visible = False
 
         'Definizione Oggetti Tastiera
-        ConfigurazioniSoftware.DefinizioneObjStd(CType(Me, Object), String.Empty)
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, String.Empty)
 
 
         'Titolo Form
@@ -641,7 +641,7 @@ Public Class Parametri
 
         'CHIAMATA PROCEDURA STANDARD
         '-------------------------------------------------------------------------------
-        ConfigurazioniSoftware.ConfigurazioneStandardOggetti(CType(Me, Control), Nothing)
+        ConfigurazioniSoftware.ConfigurazioneStandardOggetti(Me, Nothing)
 
         btnColoreSfondoEntrateSaldo.Text = ConfigurazioniSoftware.DescrizioniInLingua(853)
         btnColoreTestoEntrateSaldo.Text = ConfigurazioniSoftware.DescrizioniInLingua(854)
