@@ -604,8 +604,8 @@ Public Class Parametri
     ''' Enter moves focus on to the next control, like Tab, through SendKeys.
     ''' </summary>
     Private Sub Parametri_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
-        If e.KeyChar = Chr(13) Then
-            System.Windows.Forms.SendKeys.Send(Chr(9))
+        If e.KeyChar = ControlChars.Cr Then
+            System.Windows.Forms.SendKeys.Send(ControlChars.Tab)
         End If
     End Sub
 
