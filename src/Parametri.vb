@@ -213,13 +213,13 @@ Public Class Parametri
         panelAnnuale.Controls.Add(panelAnnuale_lblAnno)
 
         ' The same year list fills all four year combos.
-        Dim rng As Generic.List(Of Integer) = ConfigurazioniSoftware.GetAnniDefiniti()
+        Dim AnniDefiniti As Generic.List(Of Integer) = ConfigurazioniSoftware.GetAnniDefiniti()
         With panelAnnuale_cmbAnno
             .PosizioneRiga = panelAnnuale_lblAnno.PosizioneRiga
             .PosizioneColonna = panelAnnuale_lblAnno.PosizioneColonna + 1
             .Definisci_MaxLenght(4)
             .Width = 40 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
-            For Each iAnno As Integer In rng
+            For Each iAnno As Integer In AnniDefiniti
                 .Items.Add(iAnno.ToString)
             Next
             ' Selects the last year in the list. An empty list gives index -1, which leaves
@@ -252,7 +252,7 @@ Public Class Parametri
             .PosizioneColonna = panelAnnuale_cmbAnno.PosizioneColonna
             .Definisci_MaxLenght(4)
             .Width = panelAnnuale_cmbAnno.Width
-            For Each iAnno As Integer In rng
+            For Each iAnno As Integer In AnniDefiniti
                 .Items.Add(iAnno.ToString)
             Next
             .SelectedIndex = .Items.Count - 1
@@ -319,7 +319,7 @@ Public Class Parametri
             .PosizioneRiga = panelMensile_lblAnno.PosizioneRiga
             .Definisci_MaxLenght(4)
             .Width = panelAnnuale_cmbAnno.Width
-            For Each iAnno As Integer In rng
+            For Each iAnno As Integer In AnniDefiniti
                 .Items.Add(iAnno.ToString)
             Next
             .SelectedIndex = .Items.Count - 1
@@ -372,7 +372,7 @@ Public Class Parametri
             .PosizioneRiga = panelMensile_lblAnno_Confronta.PosizioneRiga
             .Definisci_MaxLenght(4)
             .Width = panelAnnuale_cmbAnno.Width
-            For Each iAnno As Integer In rng
+            For Each iAnno As Integer In AnniDefiniti
                 .Items.Add(iAnno.ToString)
             Next
             .SelectedIndex = .Items.Count - 1
