@@ -1268,11 +1268,11 @@ Public Class Parametri
     ''' Same grouping as CalcolaSpese, into dtEntrate. Amounts stay positive here; AddRowToPrint
     ''' applies the sign.
     ''' </summary>
-    Private Sub CalcolaEntrate(ByVal ArchivioEntate As Generic.List(Of Configurazioni.EntrataClass))
+    Private Sub CalcolaEntrate(ByVal ArchivioEntrate As Generic.List(Of Configurazioni.EntrataClass))
         Dim myCategoria As String = String.Empty
         Dim myDescrizione As String = String.Empty
 
-        For Each myEntrata As Configurazioni.EntrataClass In ArchivioEntate
+        For Each myEntrata As Configurazioni.EntrataClass In ArchivioEntrate
 
 
             If chkStampaCategorie.Checked Then
