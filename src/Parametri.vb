@@ -497,8 +497,7 @@ Public Class Parametri
         panelParametri.Controls.Add(chkEntrateIncassate)
 
         Dim ProvenienzeOrdinamento As New Generic.List(Of Configurazioni.GenericListClass)
-        Dim NewProvenienzeOrdinamento As Configurazioni.GenericListClass = Nothing
-        NewProvenienzeOrdinamento = New Configurazioni.GenericListClass
+        Dim NewProvenienzeOrdinamento As New Configurazioni.GenericListClass
         NewProvenienzeOrdinamento.ID = 0
         NewProvenienzeOrdinamento.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(856)
         ProvenienzeOrdinamento.Add(NewProvenienzeOrdinamento)
@@ -577,8 +576,7 @@ Public Class Parametri
         ' A list separate from the income one, so the two ordering combos do not share a
         ' selection.
         Dim ProvenienzeOrdinamentoSpese As New Generic.List(Of Configurazioni.GenericListClass)
-        Dim NewProvenienzeOrdinamentoSpese As Configurazioni.GenericListClass = Nothing
-        NewProvenienzeOrdinamentoSpese = New Configurazioni.GenericListClass
+        Dim NewProvenienzeOrdinamentoSpese As New Configurazioni.GenericListClass
         NewProvenienzeOrdinamentoSpese.ID = 0
         NewProvenienzeOrdinamentoSpese.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(856)
         ProvenienzeOrdinamentoSpese.Add(NewProvenienzeOrdinamentoSpese)
@@ -1006,17 +1004,12 @@ Public Class Parametri
                         ' Only rows of month i feed this pass. Their Periodo becomes "year-0i",
                         ' kept apart from the whole-year rows.
                         Dim dtvSpeseMese As New DataView(dtSpese, "Mese = " & i, String.Empty, DataViewRowState.CurrentRows)
-                        Dim dtvEntrateMese As DataView
-                        Dim dvRiga As DataRowView
-                        Dim dtRow As DataRow
-                        For Each dvRiga In dtvSpeseMese
-                            dtRow = dvRiga.Row
-                            AddRowToPrint(dtRow, dtStampa, "S")
+                        For Each dvRiga As DataRowView In dtvSpeseMese
+                            AddRowToPrint(dvRiga.Row, dtStampa, "S")
                         Next
-                        dtvEntrateMese = New DataView(dtEntrate, "Mese = " & i, String.Empty, DataViewRowState.CurrentRows)
-                        For Each dvRiga In dtvEntrateMese
-                            dtRow = dvRiga.Row
-                            AddRowToPrint(dtRow, dtStampa, "E")
+                        Dim dtvEntrateMese As New DataView(dtEntrate, "Mese = " & i, String.Empty, DataViewRowState.CurrentRows)
+                        For Each dvRiga As DataRowView In dtvEntrateMese
+                            AddRowToPrint(dvRiga.Row, dtStampa, "E")
                         Next
                     Next
                     MeseConsiderato = 0
@@ -1161,11 +1154,10 @@ Public Class Parametri
                     End If
                 End If
 
-                Dim sOrderBy As String = String.Empty
                 ' Period comes first, so a whole-year block "2023-00" precedes the month blocks
                 ' "2023-01" to "2023-12". Within a period "E" sorts before "S", so income comes
                 ' before expenses.
-                sOrderBy = "Periodo, IDTipo, Ordine"
+                Dim sOrderBy As String = "Periodo, IDTipo, Ordine"
 
                 Dim dvDettaglio As New DataView(dtStampa, String.Empty, sOrderBy, DataViewRowState.CurrentRows)
                 If CodiceFunzione = "EXCEL" Then
