@@ -1023,7 +1023,6 @@ Public Class Parametri
                     Dim drStampa As DataRow = dtStampa.Rows(i)
                     With drStampa
                         Dim newDr As DataRow
-                        Dim descPrevcat As String = String.Empty
                         If chkStampaCategorieAndVoceSingola.Checked Then
                             ' With categories plus single items, each detail row is also summed
                             ' into a category total row of the same period. That row is marked by
@@ -1065,13 +1064,13 @@ Public Class Parametri
                                         ' larger expense comes first. Near this size a Double
                                         ' moves in steps of 0.125, so amounts closer than that can
                                         ' end up with the same key.
-                                        newDr.Item("Ordine") = descPrevcat & " " & ((999999999999999.0 + CDbl(newDr.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        newDr.Item("Ordine") = " " & ((999999999999999.0 + CDbl(newDr.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
                                         ' The total row's key starts with a space and the detail's
                                         ' key starts with "Z". A space sorts before "Z", so while
                                         ' these keys stand, a total sorts ahead of its items.
-                                        drStampa.Item("Ordine") = descPrevcat & "Z" & ((999999999999999.0 + CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        drStampa.Item("Ordine") = "Z" & ((999999999999999.0 + CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
                                     Case 1 ' ORDINAMENTO ALFABETICO
-                                        drStampa.Item("Ordine") = descPrevcat & "Z" & .Item("Descrizione2").ToString
+                                        drStampa.Item("Ordine") = "Z" & .Item("Descrizione2").ToString
                                 End Select
                             Else
                                 Select Case ConfigurazioniSoftware.CurrentOptions.EntrateOrdinamento
@@ -1079,26 +1078,26 @@ Public Class Parametri
                                         ' Income is stored positive, so it is subtracted from the
                                         ' same offset. Incomes of 300 and 50 give 999999999999699
                                         ' and 999999999999949, so again the largest comes first.
-                                        newDr.Item("Ordine") = descPrevcat & " " & ((999999999999999.0 - CDbl(newDr.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
-                                        drStampa.Item("Ordine") = descPrevcat & "Z" & ((999999999999999.0 - CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        newDr.Item("Ordine") = " " & ((999999999999999.0 - CDbl(newDr.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        drStampa.Item("Ordine") = "Z" & ((999999999999999.0 - CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
                                     Case 1 ' ORDINAMENTO ALFABETICO
-                                        drStampa.Item("Ordine") = descPrevcat & "Z" & .Item("Descrizione2").ToString
+                                        drStampa.Item("Ordine") = "Z" & .Item("Descrizione2").ToString
                                 End Select
                             End If
                         Else
                             If .Item("IDTipo").ToString = "S" Then
                                 Select Case ConfigurazioniSoftware.CurrentOptions.SpeseOrdinamento
                                     Case 0 ' ORDINAMENTO CRESCENTE PER IMPORTO
-                                        .Item("Ordine") = descPrevcat & "Z" & ((999999999999999.0 + CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        .Item("Ordine") = "Z" & ((999999999999999.0 + CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
                                     Case 1 ' ORDINAMENTO ALFABETICO
-                                        .Item("Ordine") = descPrevcat & "Z" & .Item("Descrizione2").ToString
+                                        .Item("Ordine") = "Z" & .Item("Descrizione2").ToString
                                 End Select
                             Else
                                 Select Case ConfigurazioniSoftware.CurrentOptions.EntrateOrdinamento
                                     Case 0 ' ORDINAMENTO CRESCENTE PER IMPORTO
-                                        .Item("Ordine") = descPrevcat & "Z" & ((999999999999999.0 - CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
+                                        .Item("Ordine") = "Z" & ((999999999999999.0 - CDbl(.Item("Consuntivo"))).ToString(ConfigurazioniSoftware.GetFormatoNumeri)).PadLeft(20, "0"c)
                                     Case 1 ' ORDINAMENTO ALFABETICO
-                                        .Item("Ordine") = descPrevcat & "Z" & .Item("Descrizione2").ToString
+                                        .Item("Ordine") = "Z" & .Item("Descrizione2").ToString
                                 End Select
                             End If
                         End If
