@@ -584,11 +584,9 @@ Public Class clsExcel
             End If
 
             If StampaGrafici Then
-                Dim nRiga_temp As Integer = nRiga
                 ' The result row is nRiga, so A1 row nRiga - 2 ends the range on the last data
                 ' row, before the totals.
-                nRiga_temp -= 2
-                ChartSourceData = ExcelFunctions.StringaColonna(nColonnaDati) & nRigaDati.ToString & ":" & ExcelFunctions.StringaColonna(nColonnaSpese) & nRiga_temp.ToString
+                ChartSourceData = ExcelFunctions.StringaColonna(nColonnaDati) & nRigaDati.ToString & ":" & ExcelFunctions.StringaColonna(nColonnaSpese) & (nRiga - 2).ToString
 
                 GeneraGrafico(ChartSourceData)
             End If
