@@ -485,9 +485,7 @@ Public Class clsExcel
                 If rColumns.ColumnWidth < 10 Then rColumns.ColumnWidth = 10
             Next
 
-            nRiga -= 1
             nColonna = nColonnaDati
-            nRiga += 1
             CurrObj.Cells(nRiga, nColonna).Value = ConfigurazioniSoftware.DescrizioniInLingua(724) '"Totale periodo"
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Sottolineato)
             ExcelFunctions.FormatCell(CurrObj.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Grassetto)
