@@ -596,9 +596,7 @@ Public Class clsExcel
     End Sub
 
     Private Sub GeneraGrafico(ByVal ChartSourceData As String)
-        Dim RangeChart As SpreadsheetGear.IWorksheet = Worksheet
-
-        With RangeChart
+        With Worksheet
             Dim windowInfo = .WindowInfo
             ' The chart starts at the first column, one row below nRiga, spans all used columns,
             ' and is 15 default rows tall.
@@ -621,7 +619,6 @@ Public Class clsExcel
             shapeChart.Chart.HasLegend = False
             shapeChart.Chart.HasTitle = False
         End With
-        RangeChart = Nothing
     End Sub
 
     Private GestioneArchivi As New Archivi
