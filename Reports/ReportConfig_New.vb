@@ -31,18 +31,17 @@ Public Class ReportConfig_New
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
-        Dim Lingua As Configurazioni.ConfigurazioniSoftware = ConfigurazioniSoftware
         If MeseConsiderato > 0 Then
-            Titolo = Lingua.DescrizioniInLingua(713) & " " & Lingua.FindMonthName(MeseConsiderato) & " - " & AnnoConsiderato
+            Titolo = ConfigurazioniSoftware.DescrizioniInLingua(713) & " " & ConfigurazioniSoftware.FindMonthName(MeseConsiderato) & " - " & AnnoConsiderato
         Else
-            Titolo = Lingua.DescrizioniInLingua(714) & " " & AnnoConsiderato
+            Titolo = ConfigurazioniSoftware.DescrizioniInLingua(714) & " " & AnnoConsiderato
         End If
         If MeseConfronta > 0 Then
-            Titolo &= " - " & Lingua.DescrizioniInLingua(715) & " " & Lingua.FindMonthName(MeseConfronta) & " - " & AnnoConfronta
+            Titolo &= " - " & ConfigurazioniSoftware.DescrizioniInLingua(715) & " " & ConfigurazioniSoftware.FindMonthName(MeseConfronta) & " - " & AnnoConfronta
         ElseIf AnnoConfronta > 0 Then
-            Titolo &= " - " & Lingua.DescrizioniInLingua(716) & " " & AnnoConfronta
+            Titolo &= " - " & ConfigurazioniSoftware.DescrizioniInLingua(716) & " " & AnnoConfronta
         End If
-        Titolo &= " (" & New Configurazioni.Archivi With {.ConfigurazioniSoftware = Lingua}.GetByID(Lingua.CurrentArchiveID).Descrizione & ")"
+        Titolo &= " (" & New Configurazioni.Archivi With {.ConfigurazioniSoftware = ConfigurazioniSoftware}.GetByID(ConfigurazioniSoftware.CurrentArchiveID).Descrizione & ")"
 
         Text = Titolo
         Documento.DocumentName = ReportName
